@@ -196,6 +196,27 @@ Namespace ConsoleSimplePermutateTest.SimplePermutate.Tests
         End Function
 
         ''' <summary>
+        ''' Walks both inner sequences in step and compares each pair of items with Equals on the
+        ''' first one's item. Returns True only when every pair is equal and both end at the same step.
+        ''' </summary>
+        Private Function CompareEnumerable(Of T)(ByVal first As System.Collections.Generic.IEnumerable(Of T), _
+                                                 ByVal second As System.Collections.Generic.IEnumerable(Of T)) As Boolean
+
+            Dim firstEnum = first.GetEnumerator
+            Dim secondEnum = second.GetEnumerator
+            Do
+                Dim firstReturn = firstEnum.MoveNext
+                If firstReturn <> secondEnum.MoveNext Then
+                    Return False
+                ElseIf Not firstReturn Then
+                    Return True
+                ElseIf Not firstEnum.Current.Equals(secondEnum.Current) Then
+                    Return False
+                End If
+            Loop
+        End Function
+
+        ''' <summary>
         ''' Prints the pass or fail line and a blank separator, then returns success so callers can
         ''' return it directly. A Nothing description prints the status alone.
         ''' </summary>
