@@ -34,7 +34,7 @@ namespace ConsoleSimplePermutateTest
                 // Continuation lines of a multi-line message are pushed four spaces past the first
                 // line's indentation, so wrapped expected/result lists stay aligned under their
                 // label.
-                Console.WriteLine("{0}{1}", indentation, line.Replace("\r\n", "\r\n    " + indentation));
+                Console.WriteLine("{0}{1}", indentation, line.Replace(Environment.NewLine, Environment.NewLine + "    " + indentation));
             });
 
             // Restores the default colour, since the last test line may have left it green or red.
