@@ -33,7 +33,20 @@ namespace SimplePermutate
             return result;
         }
 
-        private static UInt64 UPower(UInt32 baseVal, UInt32 exp)
+        // n! / (k! * (n - k)!) a factor at a time: after step i it holds (n - k + i)! / (i! * (n - k)!),
+        // so no step passes the result, and it stays exact while the result fits in 64 bits.
+        private static UInt64 Binomial(int n, int k)
+        {
+            if (k < 0)
+                throw new ArgumentOutOfRangeException("k");
+
+            UInt128 result = 1;
+            for (int i = 1; i <= k; i += 1)
+                result = result * (UInt32)(n - k + i) / (UInt32)i;
+            return (UInt64)result;
+        }
+
+        private static UInt64 UPower(UInt64 baseVal, UInt32 exp)
         {
             if (exp == 0) return 1UL;
             if (exp % 2 == 1) return UPower(baseVal, exp - 1) * baseVal;
@@ -60,7 +73,7 @@ namespace SimplePermutate
             if (elements == 0)
                 return (ulong)(toSelect > 0 ? 0 : 1);
 
-            return Factorial(elements + toSelect - 1) / (Factorial(toSelect) * Factorial(elements - 1));
+            return Binomial(elements + toSelect - 1, toSelect);
         }
 
         #endregion
@@ -79,7 +92,7 @@ namespace SimplePermutate
             if (elements < toSelect)
                 return 0;
 
-            return Factorial(elements) / (Factorial(toSelect) * Factorial(elements - toSelect));
+            return Binomial(elements, toSelect);
         }
 
         #endregion
@@ -115,7 +128,7 @@ namespace SimplePermutate
             if (elements < toSelect)
                 return 0;
 
-            return Factorial(elements) / Factorial(elements - toSelect);
+            return Binomial(elements, toSelect) * Factorial(toSelect);
         }
         #endregion
 

@@ -28,6 +28,16 @@ Public Class PermutateTests
         Assert.Equal(listing, Permutate.Permutations(Of Char)("abcd", ignoreOrder, repeatElements, 2).Select(Function(p) New String(p.ToArray())))
     End Sub
 
+    ' Their factorials or squared bases pass 64 bits, though the counts themselves fit.
+    <Theory>
+    <InlineData(25, True, False, 2, 300UL)>
+    <InlineData(11, True, True, -1, 352716UL)>
+    <InlineData(25, False, False, 2, 600UL)>
+    <InlineData(300, False, True, 4, 8100000000UL)>
+    Public Sub LargeCountsStayExact(ByVal elements As Integer, ByVal ignoreOrder As Boolean, ByVal repeatElements As Boolean, ByVal toSelect As Integer, ByVal expected As ULong)
+        Assert.Equal(expected, Permutate.CountPermutations(Of Char)(New String("a"c, elements), ignoreOrder, repeatElements, toSelect))
+    End Sub
+
     <Theory>
     <InlineData(True)>
     <InlineData(False)>

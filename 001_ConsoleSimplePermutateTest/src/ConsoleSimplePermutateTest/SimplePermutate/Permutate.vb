@@ -23,7 +23,22 @@ Friend Module Permutate
     Return ret
   End Function
 
-  Private Function UPower(ByVal baseVal As UInteger, ByVal exp As UInteger) As ULong
+  ''' <summary>
+  ''' n! / (k! (n-k)!) a factor at a time: after step i it holds (n-k+i)! / (i! (n-k)!), so no step
+  ''' passes the result, and it is exact whenever the result fits in a ULong.
+  ''' </summary>
+  Private Function Binomial(ByVal n As Integer, ByVal k As Integer) As ULong
+    If k < 0 Then Throw New ArgumentOutOfRangeException("k")
+
+    Dim ret As Decimal = 1
+    For i As Integer = 1 To k
+      ret = ret * (n - k + i) / i
+    Next
+
+    Return ret
+  End Function
+
+  Private Function UPower(ByVal baseVal As ULong, ByVal exp As UInteger) As ULong
     ' Handle cases summarily:
     If exp = 0 Then Return 1UL
     ' An odd exponent is reduced to the even case by one extra multiplication, e.g. 3^5 = 3^4 * 3.
@@ -38,7 +53,8 @@ Friend Module Permutate
         ret *= baseVal
       End If
 
-      baseVal *= baseVal
+      ' The base is squared only while a higher bit is left to use it.
+      If exp > 1 Then baseVal *= baseVal
       ' Drops the bit just handled, so the next pass tests the next higher bit against the squared
       ' base.
       exp >>= 1 ' Think about it.
@@ -53,22 +69,21 @@ Friend Module Permutate
     Return CountRepeatedCombinations(elements, elements)
   End Function
   Private Function CountRepeatedCombinations(ByVal elements As Integer, ByVal toSelect As Integer) As ULong
-    ' With no elements, only the empty selection exists. This also keeps Factorial from being
-    ' called with -1.
+    ' With no elements, only the empty selection exists.
     If elements = 0 Then Return CULng(If(toSelect > 0, 0, 1))
 
     ' Multisets of size k from n: (n+k-1)! / (k! (n-1)!), e.g. n=3, k=2 gives 24 / (2*2) = 6.
-    Return Factorial(elements + toSelect - 1) \ (Factorial(toSelect) * Factorial(elements - 1))
+    Return Binomial(elements + toSelect - 1, toSelect)
   End Function
 
   Private Function CountNonRepeatedCombinations(ByVal elements As Integer) As ULong
     Return 1 ' Only 1 way to select all elements. 
   End Function
   Private Function CountNonRepeatedCombinations(ByVal elements As Integer, ByVal toSelect As Integer) As ULong
-    ' Also keeps Factorial from getting a negative argument.
+    ' Also keeps n-k from being negative.
     If elements < toSelect Then Return 0
     ' n! / (k! (n-k)!), e.g. n=4, k=2 gives 24 / (2*2) = 6.
-    Return Factorial(elements) \ (Factorial(toSelect) * Factorial(elements - toSelect))
+    Return Binomial(elements, toSelect)
   End Function
 #End Region
 
@@ -88,7 +103,7 @@ Friend Module Permutate
   Private Function CountNonRepeatedPermutations(ByVal elements As Integer, ByVal toSelect As Integer) As ULong
     If elements < toSelect Then Return 0
     ' n! / (n-k)!, e.g. n=4, k=2 gives 24 / 2 = 12.
-    Return Factorial(elements) \ Factorial(elements - toSelect)
+    Return Binomial(elements, toSelect) * Factorial(toSelect)
   End Function
 #End Region
 
