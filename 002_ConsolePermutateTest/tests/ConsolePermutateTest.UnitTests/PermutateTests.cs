@@ -43,6 +43,17 @@ namespace ConsolePermutateTest.UnitTests
             Assert.Equal(listing, "abcd".Permutations(ignoreOrder, repeatElements, 2).Select(p => new string(p.ToArray())));
         }
 
+        // Their factorials or squared bases pass 64 bits, though the counts themselves fit.
+        [Theory]
+        [InlineData(25, true, false, 2, 300UL)]
+        [InlineData(11, true, true, -1, 352716UL)]
+        [InlineData(25, false, false, 2, 600UL)]
+        [InlineData(300, false, true, 4, 8100000000UL)]
+        public void LargeCountsStayExact(int elements, bool ignoreOrder, bool repeatElements, int toSelect, ulong expected)
+        {
+            Assert.Equal(expected, new string('a', elements).CountPermutations(ignoreOrder, repeatElements, toSelect));
+        }
+
         [Theory]
         [InlineData(true)]
         [InlineData(false)]

@@ -29,8 +29,24 @@ namespace System.Linq
             return result;
         }
 
+        // Returns n! / (k! (n-k)!) a factor at a time: after step i it holds (n-k+i)! / (i! (n-k)!),
+        // so no step passes the result, and it stays exact while the result fits in a ulong.
+        private static ulong Binomial(int n, int k)
+        {
+            if (k < 0)
+            {
+                throw new ArgumentOutOfRangeException(nameof(k));
+            }
+            UInt128 result = 1;
+            for (int i = 1; i <= k; ++i)
+            {
+                result = result * (uint)(n - k + i) / (uint)i;
+            }
+            return (ulong)result;
+        }
+
         // Returns result of integer unsigned power
-        private static ulong UPower(uint baseVal, uint exp)
+        private static ulong UPower(ulong baseVal, uint exp)
         {
             if (exp == 0) { return 1; }
             // An odd exponent is reduced to an even one first. For example, UPower(3,3) =
@@ -57,12 +73,12 @@ namespace System.Linq
         }
         private static ulong CountRepeatedCombinations(int elements, int toSelect)
         {
-            // Zero elements would make Factorial(elements - 1) throw, so this is handled here: one
-            // empty selection when nothing is selected, none otherwise.
+            // Zero elements are handled here: one empty selection when nothing is selected, none
+            // otherwise.
             if (elements == 0) { return (ulong)(toSelect > 0 ? 0 : 1); }
             // (n+k-1)! / (k! (n-1)!). For 3 elements choosing 3 this is 5!/(3!*2!) = 10, matching
             // "aaa" through "ccc".
-            return Permutate.Factorial(elements + toSelect - 1) / (Permutate.Factorial(toSelect) * Permutate.Factorial(elements - 1));
+            return Permutate.Binomial(elements + toSelect - 1, toSelect);
         }
 
         // Count for non-repeated combinations
@@ -74,11 +90,11 @@ namespace System.Linq
         }
         private static ulong CountNonRepeatedCombinations(int elements, int toSelect)
         {
-            // Selecting more than are available gives no results. This also keeps the factorial
-            // argument non-negative.
+            // Selecting more than are available gives no results. This also keeps n-k
+            // non-negative.
             if (elements < toSelect) { return 0; }
             // n! / (k! (n-k)!). For 3 choose 2 this is 6/(2*1) = 3.
-            return Permutate.Factorial(elements) / (Permutate.Factorial(toSelect) * Permutate.Factorial(elements - toSelect));
+            return Permutate.Binomial(elements, toSelect);
         }
 
         // Count for repeated permutations
@@ -103,7 +119,7 @@ namespace System.Linq
         {
             if (elements < toSelect) { return 0; }
             // n! / (n-k)!. For 3 elements taking 2 this is 6/1 = 6.
-            return (Permutate.Factorial(elements) / Permutate.Factorial(elements - toSelect));
+            return (Permutate.Binomial(elements, toSelect) * Permutate.Factorial(toSelect));
         }
 
         // returns permutations with all members of enumeration, optionally repeating elements
