@@ -30,24 +30,24 @@ namespace SimplePermutate.Tests
         private static string EnumerableEnumerablesToString<T>(IEnumerable<IEnumerable<T>> elements)
         {
             StringBuilder sb = new StringBuilder();
-            int lineLength = 0;
+            int lineStart = 0;
 
             foreach (IEnumerable<T> element in elements)
             {
                 if (sb.Length > 0)
                     sb.Append(", ");
 
-                // lineLength holds the builder length at the start of the current line, so this
+                // lineStart holds the builder length at the start of the current line, so this
                 // measures only the current line, not the whole text.
-                if (sb.Length - lineLength > 50)
+                if (sb.Length - lineStart > 50)
                 {
                     // On the first wrap a newline is also put at the very front, so a list that
                     // spans several lines starts on its own line rather than after the label.
-                    if (lineLength == 0)
+                    if (lineStart == 0)
                         sb.Insert(0, Environment.NewLine);
 
                     sb.AppendLine();
-                    lineLength = sb.Length;
+                    lineStart = sb.Length;
                 }
 
                 sb.Append(EnumerableToString(element));
@@ -183,7 +183,7 @@ namespace SimplePermutate.Tests
                 if (!hasFirst)
                     break;
 
-                if (!CompareEnumerableEnumerables(iFirst.Current, iSecond.Current))
+                if (!CompareEnumerable(iFirst.Current, iSecond.Current))
                     return false;
             }
 
@@ -194,7 +194,7 @@ namespace SimplePermutate.Tests
         /// Element comparison uses Equals on the first sequence's item, so a null element there
         /// would throw, which the caller reports as a failure.
         /// </summary>
-        private static bool CompareEnumerableEnumerables<T>(IEnumerable<T> first, IEnumerable<T> second)
+        private static bool CompareEnumerable<T>(IEnumerable<T> first, IEnumerable<T> second)
         {
             var iFirst = first.GetEnumerator();
             var iSecond = second.GetEnumerator();

@@ -11,23 +11,23 @@ Namespace ConsoleSimplePermutateTest.SimplePermutate.Tests
         ''' </summary>
         Private Function EnumerableEnumerablesToString(Of T)(ByVal elements As System.Collections.Generic.IEnumerable(Of System.Collections.Generic.IEnumerable(Of T))) As String
             Dim result As New System.Text.StringBuilder
-            Dim count As Integer = 0
+            Dim lineStart As Integer = 0
 
             For Each element In elements
                 If result.Length > 0 Then
                     result.Append(", ")
                 End If
-                ' count holds the length at the last break, so only the current line is measured.
+                ' lineStart holds the length at the last break, so only the current line is measured.
                 ' The separator is appended before this check, so it stays at the end of the
                 ' previous line.
-                If (result.Length - count) > 50 Then
-                    If count = 0 Then
-                        ' count is taken after both the insert and AppendLine, so the two
+                If (result.Length - lineStart) > 50 Then
+                    If lineStart = 0 Then
+                        ' lineStart is taken after both the insert and AppendLine, so the two
                         ' characters added at the front are already counted.
                         result.Insert(0, vbCrLf)
                     End If
                     result.AppendLine()
-                    count = result.Length
+                    lineStart = result.Length
                 End If
                 result.Append(EnumerableToString(element))
             Next
