@@ -52,16 +52,16 @@ namespace System.Linq
             // An odd exponent is reduced to an even one first. For example, UPower(3,3) =
             // UPower(3,2)*3 = 9*3 = 27.
             if (exp % 2 == 1) { return UPower(baseVal, exp - 1) * baseVal; }
-            ulong tmp = 1;
+            ulong result = 1;
             // Square-and-multiply: baseVal is squared each step and multiplied in when the low bit
             // of exp is set. Products wrap past ulong.
             for (; exp != 0; exp >>= 1)
             {
                 if ((exp & 1) == 1)
-                    tmp *= baseVal;
+                    result *= baseVal;
                 baseVal *= baseVal;
             }
-            return tmp;
+            return result;
         }
 
         // Methods that count total number of means:
