@@ -324,7 +324,7 @@ namespace SimplePermutate
         public static IEnumerable<IEnumerable<T>> NonRepeatedPermutations<T>(this IEnumerable<T> elements, int toSelect)
         {
             return elements.NonRepeatedCombinations(toSelect)
-                           .SelectMany<IEnumerable<T>, IEnumerable<T>>(item => item.NonRepeatedPermutations());
+                           .SelectMany(item => item.NonRepeatedPermutations());
         }
 
         // exactly the same as NonRepeatedPermutations but where returns elements by their values in place of searching by indexes.
